@@ -30,6 +30,7 @@ Public Class ConverterTests
         Dim names As List(Of String) = Converter.GetSaveFormats("NdS").Select(Function(f) f.Name).ToList()
         Assert.Equal(19, names.Count)
         Assert.Equal({"Raw Format", "Acekard R.P.G."}, names.Take(2))
+        Assert.Equal("R4", names(6))
         Assert.Equal({"M3i Zero", "DeSmuME", "Action Replay DS Media Edition"}, names.Skip(16))
         Dim other As List(Of SaveFormat) = Converter.GetSaveFormats("gba")
         Assert.Equal("Raw Format", Assert.Single(other).Name)
