@@ -29,8 +29,7 @@ Public Class Converter
     Public Shared ReadOnly Property EmptyIntArray() As Integer()
         Get
             ' Each call returns a new zero-length array.
-            Dim a(-1) As Integer
-            Return a
+            Return New Integer() {}
         End Get
     End Property
     ''' <summary>
@@ -39,9 +38,7 @@ Public Class Converter
     ''' data.
     ''' </summary>
     Public Shared Function Convert(Input As Byte(), SourceFormat As SaveFormat, TargetFormat As SaveFormat, TargetSize As Integer) As Byte()
-        Dim b(-1) As Byte
-        b = TargetFormat.ToType(Resize(SourceFormat.ToRaw(Input), TargetSize))
-        Return b
+        Return TargetFormat.ToType(Resize(SourceFormat.ToRaw(Input), TargetSize))
     End Function
     Public Shared Function GetSaveFormats(FormatType As String) As List(Of SaveFormat)
         Dim formats As New List(Of SaveFormat)
@@ -163,8 +160,7 @@ Public Class Converter
         Public ReadOnly Property SaveFormats() As List(Of SaveFormat) Implements SaveFormatCollection.SaveFormats
             Get
                 Dim formats As New List(Of SaveFormat)
-                Dim Raw As New RawFormat
-                formats.Add(Raw)
+                formats.Add(New RawFormat)
                 Return formats
             End Get
         End Property
@@ -175,8 +171,7 @@ Public Class Converter
         Public ReadOnly Property SaveFormats() As List(Of SaveFormat) Implements SaveFormatCollection.SaveFormats
             Get
                 Dim formats As New List(Of SaveFormat)
-                Dim Raw As New RawFormat
-                formats.Add(Raw)
+                formats.Add(New RawFormat)
                 formats.Add(New RawFormat("Acekard R.P.G.", "sav", EmptyIntArray))
                 formats.Add(New RawFormat("Acekard 2 (i)", "sav", EmptyIntArray))
                 formats.Add(New RawFormat("Supercard DSONE (i)", "sav", EmptyIntArray))
