@@ -61,20 +61,20 @@ Public Class Converter
             For Each nfile As String In Directory.GetFiles(Path.Combine(Environment.CurrentDirectory, "plugins/" & FormatType), "*.dll")
                 ' Every .dll file in the folder is loaded. If GetTypes fails on an assembly, the
                 ' exception leaves this method.
-                Dim plug As Reflection.Assembly = Reflection.Assembly.LoadFrom(nfile)
-                For Each plugs As Type In plug.GetTypes
-                    Dim isc As Boolean = False
-                    For Each fs As Type In plugs.GetInterfaces
-                        If fs Is GetType(SaveFormatCollection) Then
-                            isc = True
+                Dim pluginAssembly As Reflection.Assembly = Reflection.Assembly.LoadFrom(nfile)
+                For Each pluginType As Type In pluginAssembly.GetTypes
+                    Dim isCollection As Boolean = False
+                    For Each implemented As Type In pluginType.GetInterfaces
+                        If implemented Is GetType(SaveFormatCollection) Then
+                            isCollection = True
                             Exit For
                         End If
                     Next
-                    If isc Then
+                    If isCollection Then
                         ' Each type that implements SaveFormatCollection is created by name with
                         ' its parameterless constructor.
-                        Dim currcol As SaveFormatCollection = plug.CreateInstance(plugs.ToString)
-                        collections.Add(currcol)
+                        Dim pluginCollection As SaveFormatCollection = pluginAssembly.CreateInstance(pluginType.ToString)
+                        collections.Add(pluginCollection)
                     End If
                 Next
             Next
@@ -82,8 +82,8 @@ Public Class Converter
 
         ' Built-in formats come before plugin formats, and duplicates are kept.
         For Each c As SaveFormatCollection In collections
-            For Each tc As SaveFormat In c.SaveFormats
-                formats.Add(tc)
+            For Each format As SaveFormat In c.SaveFormats
+                formats.Add(format)
             Next
         Next
         Return formats
@@ -185,7 +185,7 @@ Public Class Converter
     Public Class R4FormatCollection
         Implements SaveFormatCollection
 
-        Public ReadOnly Property SaveFormats() As System.Collections.Generic.List(Of SaveFormatInterface.Interfaces.SaveFormat) Implements SaveFormatInterface.Interfaces.SaveFormatCollection.SaveFormats
+        Public ReadOnly Property SaveFormats() As List(Of SaveFormat) Implements SaveFormatCollection.SaveFormats
             Get
                 Dim formats As New List(Of SaveFormat)
                 ' &H80000 is 512 KiB. M3i Zero below also lists 1 MiB (&H100000).
