@@ -236,9 +236,8 @@ Public Class Converter
     End Function
     Private Shared Function Resize(RAW As Byte(), TargetLength As Integer) As Byte()
 
-        ' For an Integer, comparing with Nothing is the same as testing for 0, so a target size of
-        ' 0 asks for the size to be detected from the data.
-        If TargetLength = Nothing Then
+        ' A target size of 0 asks for the size to be detected from the data.
+        If TargetLength = 0 Then
             TargetLength = DetectLength(RAW)
         End If
         If RAW.Length = TargetLength Then
