@@ -11,28 +11,28 @@ namespace ARDSXMLtoGameDB
         {
             // Each codelist/game node must hold name and gameid children; a missing one makes
             // SelectSingleNode return null and the loop throws.
-            XmlNodeList cheats;
-            XmlDocument Doc = new XmlDocument();
-            Doc.XmlResolver = null;
-            Doc.Load(Environment.CurrentDirectory + "/cheats.xml");
-            cheats = Doc.SelectNodes("codelist/game");
-            string game, nam, l;
+            XmlNodeList games;
+            XmlDocument doc = new XmlDocument();
+            doc.XmlResolver = null;
+            doc.Load(Environment.CurrentDirectory + "/cheats.xml");
+            games = doc.SelectNodes("codelist/game");
+            string gameId, name, prefix;
 
-            for (int i = 0; i <= cheats.Count - 1; i++)
+            for (int i = 0; i <= games.Count - 1; i++)
             {
-                nam = cheats[i].SelectSingleNode("name").InnerText;
-                game = cheats[i].SelectSingleNode("gameid").InnerText;
+                name = games[i].SelectSingleNode("name").InnerText;
+                gameId = games[i].SelectSingleNode("gameid").InnerText;
                 if (!Directory.Exists(Environment.CurrentDirectory + "/gamedb/")) Directory.CreateDirectory(Environment.CurrentDirectory + "/gamedb/");
-                l = "";
+                prefix = "";
                 // Titles longer than 26 characters, so over 22 once the last four are dropped, get
                 // the L_ prefix; a 30-character name keeps 26.
-                if (nam.Length - 4 > 22)
+                if (name.Length - 4 > 22)
                 {
-                    l = "L_";
+                    prefix = "L_";
                 }
                 // Names under four characters, or game IDs under four, make Substring throw.
-                File.WriteAllText(Environment.CurrentDirectory + "/gamedb/" + l + game.Substring(0, 4) + ".txt", nam.Substring(0, nam.Length - 4));
-                Console.WriteLine("Finished " + l + game + " (" + nam.Substring(0, nam.Length - 4) + ")");
+                File.WriteAllText(Environment.CurrentDirectory + "/gamedb/" + prefix + gameId.Substring(0, 4) + ".txt", name.Substring(0, name.Length - 4));
+                Console.WriteLine("Finished " + prefix + gameId + " (" + name.Substring(0, name.Length - 4) + ")");
             }
         }
     }
